@@ -248,7 +248,7 @@ Namespace Controls
         End Sub
 
         Private Sub FilterGreater(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItemFilterGreater.Click
-            Me.FilterOn(CompareOperation.Greater)
+            Me.FilterOn(CompareOperation.GreaterThan)
         End Sub
 
         Private Sub FilterGreaterOrEqual(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItemFilterGreaterOrEqual.Click
@@ -256,7 +256,7 @@ Namespace Controls
         End Sub
 
         Private Sub FilterLess(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItemFilterLess.Click
-            Me.FilterOn(CompareOperation.Less)
+            Me.FilterOn(CompareOperation.LessThan)
         End Sub
 
         Private Sub FilterLessOrEqual(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItemFilterLessOrEqual.Click

@@ -10,14 +10,14 @@ Public Interface ISearchAndFilterable
 
     ReadOnly Property CriteriaPropertySymbol As String
     ReadOnly Property SupportsDBNull As Boolean
-    Sub FilterOn(ByVal criteriaProperty As String, ByVal compareOperation As Framework.CompareOperation, ByVal criteriaValue As Object)
+    Sub FilterOn(ByVal criteriaProperty As String, ByVal compareOperation As Framework.Interfaces.CompareOperation, ByVal criteriaValue As Object)
     Sub FilterOff()
 
 
 	''' <summary>
 	''' Takes the same three criteria as FilterOn, so callers can reuse one set of values.
 	''' </summary>
-	Function Search(criteriaProperty As String, compareOperation As Framework.CompareOperation, criteriaValue As Object) As Integer
+	Function Search(criteriaProperty As String, compareOperation As Framework.Interfaces.CompareOperation, criteriaValue As Object) As Integer
 
 
 End Interface

@@ -699,7 +699,7 @@ Namespace BusinessObjectLayer.BusinessObjects
                 Case CompareOperation.DoesNotContain
                     Return CriteriaPropertySymbol & " <> NULL AND NOT " & _
                            CriteriaPropertySymbol & ".Contains(@0)"
-                Case CompareOperation.NotEqualTo
+                Case CompareOperation.DoesNotEqual
                     Return CriteriaPropertySymbol & " <>  " & _
                             Me.CriteriaValueSymbol
                 Case CompareOperation.Equals

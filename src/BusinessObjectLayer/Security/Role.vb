@@ -13,7 +13,6 @@ Namespace BusinessObjectLayer.Security
         End Sub
 
         Public Sub New(ByVal roleName As String, ByVal newIsActive As Boolean)
-            MyBase.New()
 
             Me.Name = roleName
             Me.IsActive = newIsActive

@@ -10,7 +10,6 @@ Namespace BusinessObjectLayer.Security
     Public Structure Rule
 
         Public Sub New(ByVal newContext As String, ByVal newRoleName As String, ByVal newPermission As PermissionType)
-            MyBase.New()
 
             Me.Context = newContext
             ' Built through the one-argument Role constructor, so the rule's role is always

@@ -1,0 +1,7 @@
+Namespace BusinessObjectLayer.Security
+    Public Enum PermissionType
+        Create
+        Update
+        Delete
+    End Enum
+End Namespace
