@@ -9,6 +9,7 @@ Public Class Person
 
     Private _Name As String
     Private _Age As Integer
+    Private _Birthday As Date?
 
     <Required()>
     Public Property Name As String
@@ -30,6 +31,20 @@ Public Class Person
             PropertyHasChanged()
         End Set
     End Property
+
+    Public Property Birthday As Date?
+        Get
+            Return _Birthday
+        End Get
+        Set(value As Date?)
+            _Birthday = value
+            PropertyHasChanged()
+        End Set
+    End Property
+
+    Public Sub Lock()
+        IsDeleteable = False
+    End Sub
 
     Public Sub Fill(row As DataRow)
         SetProperties(row)

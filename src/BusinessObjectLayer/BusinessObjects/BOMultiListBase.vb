@@ -803,6 +803,8 @@ Namespace BusinessObjectLayer.BusinessObjects
                 Throw New NotSupportedException("IBindingListView-implementation of filtering is not supported. Use custom method 'FilterOff' to remove filter.")
             End Get
             Set(value As String)
+                ' A BindingSource under Mono sets its own empty filter on every list it takes.
+                If String.IsNullOrEmpty(value) Then Exit Property
                 Throw New NotSupportedException("IBindingListView-implementation of filtering is not supported. Use custom method 'FilterOff' to remove filter.")
             End Set
         End Property
