@@ -1,4 +1,3 @@
-Imports System.Data.Common
 Imports System.Threading
 Imports System.ComponentModel
 Imports Framework.Helper
