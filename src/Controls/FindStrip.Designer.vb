@@ -31,6 +31,7 @@ Namespace Controls
 			'
 			Me.ToolStripTextBoxFindText.Name = "ToolStripTextBoxFindText"
 			Me.ToolStripTextBoxFindText.Size = New System.Drawing.Size(150, 25)
+			Me.ToolStripTextBoxFindText.TextBox.MinimumSize = New System.Drawing.Size(150, 0)
 			'
 			'ToolStripLabelFindIn
 			'

@@ -95,6 +95,11 @@ Public Class ControlsTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub FindStripLaysOutTheLookForBoxWithItsDesignedWidth()
+        Assert.Equal(150, Strip(PeopleList()).Items("ToolStripTextBoxFindText").Bounds.Width)
+    End Sub
+
     Private Function Menu(source As Object) As FilterControl
         Dim filter As New FilterControl()
         filter.BindingSource = New BindingSource(source, "")
