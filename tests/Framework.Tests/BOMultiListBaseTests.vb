@@ -120,6 +120,14 @@ Public Class BOMultiListBaseTests
     End Sub
 
     <Fact>
+    Public Sub FindPassesOverItemsThatHoldNothingInTheProperty()
+        Dim list = Load(Nothing, 30, Nothing, "Joanna", 40, #1/1/1990#)
+        Dim source As New BindingSource(list, Nothing)
+        Assert.Equal(1, source.Find("Name", "AN"))
+        Assert.Equal(1, source.Find("Birthday", "1/1/1990"))
+    End Sub
+
+    <Fact>
     Public Sub FindCoreAndSearchTakeCriteriaAndTheEmptyValueForms()
         Dim list = Load("Ann", 30, Nothing, Nothing, 40, #1/1/1990#, "Joanna", 50, Nothing)
         Assert.Equal(1, list.FindCore("Age > @0", 35))

@@ -444,9 +444,9 @@ Namespace BusinessObjectLayer.BusinessObjects
             ' String properties match case-insensitively on any part of the text; all other types
             ' must be equal to the converted key.
             If (prop.PropertyType.Name = "String") Then
-                foundItems = allItems.Where(Function(Item) prop.GetValue(Item).ToString.ToUpper.Contains(key.ToString.ToUpper)).ToList
+                foundItems = allItems.Where(Function(Item) prop.GetValue(Item) IsNot Nothing AndAlso prop.GetValue(Item).ToString.ToUpper.Contains(key.ToString.ToUpper)).ToList
             Else
-                foundItems = allItems.Where(Function(Item) prop.GetValue(Item).Equals(key)).ToList
+                foundItems = allItems.Where(Function(Item) Object.Equals(prop.GetValue(Item), key)).ToList
             End If
 
             If foundItems.Count = 0 Then
