@@ -114,21 +114,27 @@ Namespace DataPortal
 
         ''' <summary>
         ''' Requires an earlier TransBegin; otherwise _Trans is Nothing. The connection is disposed
-        ''' here, so a new TransBegin is needed for the next transaction.
+        ''' here, even when Commit throws, so a new TransBegin is needed for the next transaction.
         ''' </summary>
         Public Sub TransCommit()
-            Me._Trans.Commit()
-            Me._InTransaction = False
-            Me._Connection.Dispose()
+            Try
+                Me._Trans.Commit()
+            Finally
+                Me._InTransaction = False
+                Me._Connection.Dispose()
+            End Try
         End Sub
 
         ''' <summary>
         ''' Requires an earlier TransBegin and disposes the connection like TransCommit.
         ''' </summary>
         Public Sub TransRollback()
-            Me._Trans.Rollback()
-            Me._InTransaction = False
-            Me._Connection.Dispose()
+            Try
+                Me._Trans.Rollback()
+            Finally
+                Me._InTransaction = False
+                Me._Connection.Dispose()
+            End Try
         End Sub
 
         Public ReadOnly Property TransIsRunning As Boolean
@@ -213,7 +219,7 @@ Namespace DataPortal
 
             ' The connection is opened only because SqlCommandBuilder.DeriveParameters needs an
             ' open connection to read the procedure's parameters. It is disposed once the
-            ' parameters are collected.
+            ' parameters are collected, or binding them failed.
             Dim con As DbConnection = Me.DBFactory.CreateConnection
             Dim cmd As DbCommand = Me.DBFactory.CreateCommand
             With con
@@ -225,8 +231,11 @@ Namespace DataPortal
                 .CommandType = queryType
                 .CommandText = query
             End With
-            Me.AddParameters(cmd, bo)
-            con.Dispose()
+            Try
+                Me.AddParameters(cmd, bo)
+            Finally
+                con.Dispose()
+            End Try
 
             ' Parameters are collected on a throwaway command and then passed again as a list, so
             ' the main overload builds its own command. With SqlClient stored procedures this
@@ -250,8 +259,11 @@ Namespace DataPortal
                 .CommandType = queryType
                 .CommandText = query
             End With
-            Me.AddParameters(cmd, dictionary)
-            con.Dispose()
+            Try
+                Me.AddParameters(cmd, dictionary)
+            Finally
+                con.Dispose()
+            End Try
 
             Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, CType(cmd.Parameters, IEnumerable).Cast(Of DbParameter).ToArray)
         End Function
@@ -271,8 +283,11 @@ Namespace DataPortal
                 .CommandType = queryType
                 .CommandText = query
             End With
-            Me.AddParameters(cmd, row)
-            con.Dispose()
+            Try
+                Me.AddParameters(cmd, row)
+            Finally
+                con.Dispose()
+            End Try
             Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, CType(cmd.Parameters, IEnumerable).Cast(Of DbParameter).ToArray)
         End Function
 
@@ -288,20 +303,22 @@ Namespace DataPortal
 
             Dim da As DbDataAdapter = Me.DBFactory.CreateDataAdapter
             Dim cmd As DbCommand
+            Dim con As DbConnection = Me._Connection
 
             ' Inside a transaction the shared connection is reused and the command is enlisted,
             ' since a connection with a pending local transaction rejects commands without it.
-            ' Outside a transaction each call opens its own connection and closes it in Finally.
+            ' Outside a transaction each call opens its own connection, kept in a local so that
+            ' queries running at the same time never share it, and closes it in Finally.
             If Not Me._InTransaction Then
                 'Start connection
-                Me._Connection = Me.DBFactory.CreateConnection
-                Me._Connection.ConnectionString = Me.ConnectionString()
-                Me._Connection.Open()
+                con = Me.DBFactory.CreateConnection
+                con.ConnectionString = Me.ConnectionString()
+                con.Open()
             End If
 
             cmd = Me.DBFactory.CreateCommand
             With cmd
-                .Connection = Me._Connection
+                .Connection = con
                 If Me._InTransaction Then
                     .Transaction = Me._Trans
                 End If
@@ -311,7 +328,12 @@ Namespace DataPortal
             End With
 
             If parameters IsNot Nothing Then
-                Me.AddParameters(cmd, parameters.ToList)
+                Try
+                    Me.AddParameters(cmd, parameters.ToList)
+                Catch When con IsNot Me._Connection
+                    con.Dispose()
+                    Throw
+                End Try
             End If
 
             da.SelectCommand = cmd
@@ -341,8 +363,8 @@ Namespace DataPortal
             Finally
                 ' The transaction's connection stays open until TransCommit or TransRollback
                 ' disposes it.
-                If Not Me._InTransaction Then
-                    Me._Connection.Dispose()
+                If con IsNot Me._Connection Then
+                    con.Dispose()
                 End If
             End Try
 
@@ -459,8 +481,8 @@ Namespace DataPortal
             Dim executeQueryDelegate As AsyncQueryDelegate(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
             ' The query runs on a thread-pool thread and writes ExecutedQuery, ParamReturnValue
             ' and ParamOutputValues, so read them only after ExecutedAsyncQuery is raised.
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, AddressOf OnExecutedAsyncQuery, query)
             Me._ExecutingAsyncQuery = True
+            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, AddressOf OnExecutedAsyncQuery, query)
         End Sub
 
         Private Delegate Function AsyncQueryDelegateParameter(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -471,8 +493,8 @@ Namespace DataPortal
                                           ByVal queryType As CommandType, _
                                           ByVal ParamArray parameters() As DbParameter)
             Dim executeQueryDelegate As AsyncQueryDelegateParameter(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, parameters, AddressOf OnExecutedAsyncQuery, Nothing)
             Me._ExecutingAsyncQuery = True
+            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, parameters, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
         Private Delegate Function AsyncQueryDelegateDictionary(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -483,8 +505,8 @@ Namespace DataPortal
                                                       ByVal queryType As CommandType, _
                                                       ByVal dictionary As Dictionary(Of String, Object))
             Dim executeQueryDelegate As AsyncQueryDelegateDictionary(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, dictionary, AddressOf OnExecutedAsyncQuery, Nothing)
             Me._ExecutingAsyncQuery = True
+            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, dictionary, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
 
@@ -496,8 +518,8 @@ Namespace DataPortal
                                                       ByVal queryType As CommandType, _
                                                       ByVal row As DataRow)
             Dim executeQueryDelegate As AsyncQueryDelegateRow(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, row, AddressOf OnExecutedAsyncQuery, Nothing)
             Me._ExecutingAsyncQuery = True
+            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, row, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
         Private Delegate Function AsyncQueryDelegateBO(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -509,8 +531,8 @@ Namespace DataPortal
                               ByVal queryType As CommandType, _
                               ByVal bo As Object)
             Dim executeQueryDelegate As AsyncQueryDelegateBO(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, bo, AddressOf OnExecutedAsyncQuery, Nothing)
             Me._ExecutingAsyncQuery = True
+            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, bo, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
 
@@ -523,13 +545,13 @@ Namespace DataPortal
                     Me.CreateStoredProcedureParameters(cmd, bo)
                 Case CommandType.Text
                     Dim para As System.Reflection.PropertyInfo
-                    ' Parameter names are found by splitting on space, comma, parentheses and
-                    ' semicolon, so a name must be delimited by one of these. For example, "SELECT
+                    ' Parameter names are found by splitting on space, comma, parentheses, semicolon
+                    ' and line breaks, so a name must be delimited by one of these. For example, "SELECT
                     ' * FROM t WHERE id = @id AND x IN (@a,@b)" yields "@id", "@a" and "@b".
                     ' Tokens containing "@@" are server variables and are skipped.
-                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c})
+                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c, ControlChars.Cr, ControlChars.Lf})
                     For Each item As String In paramsSplittedFromSql
-                        If item.StartsWith("@") AndAlso Not item.Contains("@@") Then
+                        If item.StartsWith("@") AndAlso Not item.Contains("@@") AndAlso Not cmd.Parameters.Contains(item.Replace("@", "")) Then
                             para = bo.GetType().GetProperty(item.Replace("@", ""))
                             cmd.Parameters.Add(Me.BuildParameter(item.Replace("@", ""), para.GetValue(bo, Nothing)))
                         End If
@@ -545,9 +567,9 @@ Namespace DataPortal
                 Case CommandType.StoredProcedure
                     Me.CreateStoredProcedureParameters(cmd, params)
                 Case CommandType.Text
-                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c})
+                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c, ControlChars.Cr, ControlChars.Lf})
                     For Each item As String In paramsSplittedFromSql
-                        If item.StartsWith("@") AndAlso Not item.Contains("@@") Then
+                        If item.StartsWith("@") AndAlso Not item.Contains("@@") AndAlso Not cmd.Parameters.Contains(item.Replace("@", "")) Then
                             'parameter was declared in sql string
                             'proof existent in dictionary
                             If Not params.ContainsKey(item.Replace("@", "")) Then
@@ -571,7 +593,7 @@ Namespace DataPortal
                     Me.CreateStoredProcedureParameters(cmd, row)
                 Case CommandType.Text
                     Dim paraVersion As DataRowVersion
-                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c})
+                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c, ControlChars.Cr, ControlChars.Lf})
                     For Each item As String In paramsSplittedFromSql
                         ' Deleted rows must be read from their Original version; the Current
                         ' version of a deleted row throws on access.
@@ -580,7 +602,7 @@ Namespace DataPortal
                         Else
                             paraVersion = DataRowVersion.Current
                         End If
-                        If item.StartsWith("@") AndAlso Not item.Contains("@@") Then
+                        If item.StartsWith("@") AndAlso Not item.Contains("@@") AndAlso Not cmd.Parameters.Contains(item.Replace("@", "")) Then
                             'parameter was declared in sql string
                             'proof existent in datarow
                             If Not row.Table.Columns.Contains(item.Replace("@", "")) Then
@@ -601,7 +623,7 @@ Namespace DataPortal
                     CreateStoredProcedureParameters(cmd, paras)
                 Case CommandType.Text
                     Dim para As DbParameter
-                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c})
+                    Dim paramsSplittedFromSql() As String = cmd.CommandText.Split(New Char() {" "c, ","c, "("c, ")"c, ";"c, ControlChars.Cr, ControlChars.Lf})
                     For Each item As String In paramsSplittedFromSql
                         If item.StartsWith("@") AndAlso Not item.Contains("@@") Then
                             'parameter was declared in sql string
@@ -616,8 +638,12 @@ Namespace DataPortal
                             End If
                             ' A new parameter is built rather than reusing the caller's, because a
                             ' parameter object can belong to only one command's collection. The
-                            ' caller's Direction is not carried over; the new parameter is Input.
-                            cmd.Parameters.Add(Me.BuildParameter(para.ParameterName, para.Value))
+                            ' caller's Direction is not carried over; the new parameter is Input. A
+                            ' placeholder used twice is bound once by name, but where it becomes '?'
+                            ' (OleDb and Odbc bind by position) it is bound again for every use.
+                            If Not cmd.Parameters.Contains(para.ParameterName) OrElse ReplaceParamSymbol(item, item) <> item Then
+                                cmd.Parameters.Add(Me.BuildParameter(para.ParameterName, para.Value))
+                            End If
                             'cut @ in query, otherwise the providers in OleDB and ODBC do not recognize the parameters
                             cmd.CommandText = ReplaceParamSymbol(cmd.CommandText, item)
                         End If
@@ -631,13 +657,14 @@ Namespace DataPortal
         ''' <param name="sqlQuery">the sql-command</param>
         ''' <param name="sqlParamSymbol">the parameter-symbol as defined in the ado-client</param>
         Private Function ReplaceParamSymbol(ByVal sqlQuery As String, ByVal sqlParamSymbol As String) As String
+            ' Only the whole name is replaced, so '@id' leaves '@id2' as it is.
             Select Case ProviderName()
                 Case "System.Data.OleDb"
                     'OleDb use '?' as parameter symbol
                     'Query in OLEDb wants '?' for parameter not '@'
-                    Return sqlQuery.Replace(sqlParamSymbol, "?")
+                    Return Text.RegularExpressions.Regex.Replace(sqlQuery, Text.RegularExpressions.Regex.Escape(sqlParamSymbol) & "(?!\w)", "?")
                 Case "System.Data.Odbc"
-                    Return sqlQuery.Replace(sqlParamSymbol, "?")
+                    Return Text.RegularExpressions.Regex.Replace(sqlQuery, Text.RegularExpressions.Regex.Escape(sqlParamSymbol) & "(?!\w)", "?")
                 Case Else
                     Return sqlQuery
             End Select

@@ -38,6 +38,9 @@ Public Class DataPortalTests
         Dim none = portal.ExecuteQuery(Of DataTable)("SELECT @@version_comment, COUNT(*) FROM person", CommandType.Text)
         Assert.Equal(4L, Convert.ToInt64(none.Rows(0)(1)))
 
+        Dim twice = "SELECT name FROM person WHERE age = @age" & vbCrLf & "OR age = @age + 20 ORDER BY id"
+        Assert.Equal("Ann,Joanna", Names(portal.ExecuteQuery(Of DataTable)(twice, CommandType.Text, New Dictionary(Of String, Object) From {{"age", 30}})))
+
         Dim ex = Assert.Throws(Of Exception)(Function() portal.ExecuteQuery(Of DataTable)(ByAge, CommandType.Text, New Dictionary(Of String, Object) From {{"minAge", 1}}))
         Assert.Contains("The parameter '@maxAge' as defined in the SQL-string is missing in the dictionary list.", ex.Message)
     End Sub
@@ -48,6 +51,10 @@ Public Class DataPortalTests
         Dim dict As New Dictionary(Of String, Object) From {{"minAge", 35}, {"maxAge", 55}}
         Assert.Equal("Bob,Joanna", Names(portal.ExecuteQuery(Of DataTable)(ByAge, CommandType.Text, dict)))
         Assert.Equal("SELECT name FROM person WHERE age > ? AND age < ? ORDER BY id", portal.ExecutedQuery)
+
+        dict = New Dictionary(Of String, Object) From {{"age", 30}, {"age2", 40}}
+        Assert.Equal("Ann,Bob,Joanna", Names(portal.ExecuteQuery(Of DataTable)("SELECT name FROM person WHERE age = @age OR age = @age2 OR age = @age + 20 ORDER BY id", CommandType.Text, dict)))
+        Assert.Equal("SELECT name FROM person WHERE age = ? OR age = ? OR age = ? + 20 ORDER BY id", portal.ExecutedQuery)
     End Sub
 
     <Fact>
@@ -95,6 +102,13 @@ Public Class DataPortalTests
         Assert.True(done.WaitOne(30000))
         Assert.Null(failure)
         Assert.Equal("Ann,Bob,Joanna,-", Names(DirectCast(data, DataTable)))
+
+        ' A query run while an async one is still running on the same instance.
+        portal.ExecuteAsyncQuery(Of DataTable)("SELECT SLEEP(0.5)", CommandType.Text)
+        Thread.Sleep(100)
+        Assert.Equal(1, portal.ExecuteQuery(Of DataTable)("SELECT SLEEP(1)", CommandType.Text).Rows.Count)
+        Assert.True(done.WaitOne(30000))
+        Assert.Null(failure)
 
         portal.ExecuteAsyncQuery(Of DataTable)("SELECT nothing FROM nowhere", CommandType.Text, New Dictionary(Of String, Object))
         Assert.True(done.WaitOne(30000))
