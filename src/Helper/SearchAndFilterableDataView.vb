@@ -218,6 +218,8 @@ Public Class SearchAndFilterableDataView
                     ' excluding ones also require <> ''. Example: Equals "" on Name gives
                     ' "@CriteriaName IS NULL OR Name = ''".
                     compareOperationText = HandleDBNull(compareOperation, compareOperationText)
+                    ' Taken as DBNull from here on, so DoesNotEqual adds no null rows below.
+                    criteriaValue = DBNull.Value
 
                     If compareOperation = Framework.Interfaces.CompareOperation.Contains _
                     OrElse compareOperation = Framework.Interfaces.CompareOperation.Equals _
@@ -232,8 +234,9 @@ Public Class SearchAndFilterableDataView
                     ' 'O''Neil'.
                     criteriaValue = criteriaValue.ToString().Replace("'", "''")
                     If compareOperationText.Contains("Like") Then
-                        ' A bracketed % is a literal character in a Like pattern, not a wildcard.
-                        criteriaValue = criteriaValue.ToString().Replace("%", "[%]")
+                        ' A bracketed %, *, [ or ] is a literal character in a Like pattern, not a
+                        ' wildcard or the start of a set.
+                        criteriaValue = Text.RegularExpressions.Regex.Replace(criteriaValue.ToString(), "[%*\[\]]", "[$0]")
                     End If
 
                     ' The Like form is replaced first because "%@0%" contains the plain "@0".
@@ -242,13 +245,15 @@ Public Class SearchAndFilterableDataView
                     compareOperationText = compareOperationText.Replace(CriteriaValueSymbol, "'" & criteriaValue.ToString & "'")
                 End If
             Case "DateTime"
-                ' A date equal to the default Date after ToUniversalTime is treated as empty.
-                If CDate(criteriaValue).ToUniversalTime() = New Date() Then
+                ' A date equal to the default Date is treated as empty.
+                If CDate(criteriaValue) = New Date() Then
 
                     compareOperationText = HandleDBNull(compareOperation, compareOperationText)
+                    criteriaValue = DBNull.Value
                 Else
-                    ' Dates are written as # literals in month/day/year order.
-                    compareOperationText = compareOperationText.Replace(CriteriaValueSymbol, "#" & CDate(criteriaValue).ToString("MM/d/yyyy") & "#")
+                    ' Dates are written as # literals in month/day/year order, with "/" whatever
+                    ' the current culture's date separator.
+                    compareOperationText = compareOperationText.Replace(CriteriaValueSymbol, "#" & CDate(criteriaValue).ToString("MM/d/yyyy", Globalization.CultureInfo.InvariantCulture) & "#")
                 End If
             Case Else
                 If IsNumeric(criteriaValue) Then
@@ -259,7 +264,7 @@ Public Class SearchAndFilterableDataView
                 End If
         End Select
 
-        ' With DoesNotEqual, rows with no value in the field are included as well.
+        ' With DoesNotEqual and a value given, rows with no value in the field are included as well.
         If compareOperation = Framework.Interfaces.CompareOperation.DoesNotEqual _
                 AndAlso criteriaValue.GetType.Name <> "DBNull" Then
             'FINDING Null VALUE IF DESIRED
@@ -307,7 +312,7 @@ Public Class SearchAndFilterableDataView
                            OrElse compareOperation = Framework.Interfaces.CompareOperation.LessOrEqual Then
             Return CriteriaPropertySymbol & " IS NULL"
         Else
-            Return CriteriaPropertySymbol & " NOT IS NULL"
+            Return CriteriaPropertySymbol & " IS NOT NULL"
         End If
     End Function
 #End Region

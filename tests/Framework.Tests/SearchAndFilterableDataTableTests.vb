@@ -35,6 +35,16 @@ Public Class SearchAndFilterableDataTableTests
         Assert.Equal("0,3", Visible(view, CompareOperation.LessOrEqual, "Age", 30))
         Assert.Equal("0,3", Visible(view, CompareOperation.GreaterThan, "Born", #1/1/1985#))
         Assert.Equal("1", Visible(view, CompareOperation.Equals, "Born", #5/6/1980#))
+        Assert.Equal("", Visible(view, CompareOperation.Contains, "Name", "["))
+        Assert.Equal("", Visible(view, CompareOperation.Contains, "Name", "*"))
+
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
+        Try
+            Assert.Equal("1", Visible(view, CompareOperation.Equals, "Born", #5/6/1980#))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -45,6 +55,18 @@ Public Class SearchAndFilterableDataTableTests
         Assert.Equal("2", Visible(view, CompareOperation.Equals, "Age", DBNull.Value))
         Assert.Equal("0,1,3,4", Visible(view, CompareOperation.GreaterThan, "Age", DBNull.Value))
         Assert.Equal("2", Visible(view, CompareOperation.Equals, "Born", New Date()))
+        Assert.Equal("0,1,2", Visible(view, CompareOperation.DoesNotEqual, "Name", ""))
+        Assert.Equal("0,1,3,4", Visible(view, CompareOperation.DoesNotEqual, "Born", New Date()))
+
+        Dim zone = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "America/New_York")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Assert.Equal("2", Visible(view, CompareOperation.Equals, "Born", New Date()))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
     End Sub
 
     <Fact>
