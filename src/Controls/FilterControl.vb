@@ -67,10 +67,10 @@ Namespace Controls
         ''' <summary>
         ''' Removing both handlers before adding them keeps exactly one subscription each. This runs
         ''' from the setter and again on every DataSourceChanged, and removing a handler that was
-        ''' never added does nothing.
+        ''' never added does nothing. A DataSource cleared to Nothing gets no handlers.
         ''' </summary>
         Private Sub RegisterFilterEvents(ByVal sender As Object, ByVal e As System.EventArgs) Handles _BindingSource.DataSourceChanged
-            If Not TypeOf Me._BindingSource.DataSource Is Type Then
+            If Me._BindingSource.DataSource IsNot Nothing AndAlso Not TypeOf Me._BindingSource.DataSource Is Type Then
                 ' Any later DataSource must also implement ISearchAndFilterable, because this cast
                 ' throws otherwise.
                 Dim dataSource As Interfaces.ISearchAndFilterable = DirectCast(Me._BindingSource.DataSource, Interfaces.ISearchAndFilterable)

@@ -179,9 +179,12 @@ Namespace Controls
 		End Sub
 
 		Private Sub Find()
-			If BindingSource Is Nothing Then Exit Sub
+			' A DataSource that is a Type, as the designer stores it, holds nothing to search.
+			If SearchAndFilterableDataSource Is Nothing Then Exit Sub
 			Dim pdc As PropertyDescriptorCollection = ListBindingHelper.GetListItemProperties(_BindingSource.DataSource)
 			Dim pd As PropertyDescriptor = pdc(ToolStripComboBoxFindIn.Text)
+			' With no column offered to search in, there is no property to look up.
+			If pd Is Nothing Then Exit Sub
 			' Type and property must be set before ConvertCriteriaValue, which reads them.
 			_CriteriaType = pd.PropertyType
 			_CriteriaValue = ToolStripTextBoxFindText.Text

@@ -68,6 +68,7 @@ Public Class ControlsTests
         ex = Assert.Throws(Of Exception)(Sub() findStrip.BindingSource = New BindingSource(New DataTable(), ""))
         Assert.Contains("DataSource does not implement ISearchAndFilterable.", ex.Message)
         Assert.Null(findStrip.BindingSource)
+        Find(Strip(GetType(PersonList)), "Name", "Ann")
     End Sub
 
     <Fact>
@@ -195,6 +196,7 @@ Public Class ControlsTests
         Assert.Equal(3, list.Count)
         Apply(filter, "Equals", "40")
         Assert.Equal("on Age =  40", events.Last())
+        source.DataSource = Nothing
         filter.Close()
     End Sub
 
