@@ -58,9 +58,9 @@ Namespace BusinessObjectLayer.BusinessObjects
         Public Sub SerializeToXml(fullSerializationPath As String)
             Dim serializer As New System.Xml.Serialization.XmlSerializer(Me.GetType())
             ' FileMode.Create overwrites any existing file at this path.
-            Dim w = New FileStream(fullSerializationPath, FileMode.Create)
-            serializer.Serialize(w, Me)
-            w.Dispose()
+            Using w = New FileStream(fullSerializationPath, FileMode.Create)
+                serializer.Serialize(w, Me)
+            End Using
         End Sub
 
         ''' <summary>
@@ -68,9 +68,10 @@ Namespace BusinessObjectLayer.BusinessObjects
         ''' </summary>
         Public Shared Function DeserializeFromXml(fullDeserializationPath As String, targetType As Type) As BOBase
             Dim deserializer As New System.Xml.Serialization.XmlSerializer(targetType)
-            Dim r = New FileStream(fullDeserializationPath, FileMode.Open)
-            Dim bo = DirectCast(deserializer.Deserialize(r), BOBase)
-            r.Dispose()
+            Dim bo As BOBase
+            Using r = New FileStream(fullDeserializationPath, FileMode.Open)
+                bo = DirectCast(deserializer.Deserialize(r), BOBase)
+            End Using
             ' Property setters run during deserialization, so the loaded record is marked
             ' unchanged afterwards.
             bo.EntityState = EntityStateEnum.unchanged

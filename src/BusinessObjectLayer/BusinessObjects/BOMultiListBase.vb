@@ -182,9 +182,9 @@ Namespace BusinessObjectLayer.BusinessObjects
             ' items, so the list's state, validity and the deleted items are not saved.
             Dim xd As New XmlSerializer(Me.GetType)
             ' FileMode.Create overwrites any existing file at this path.
-            Dim filest As New FileStream(fullSerializationPath, FileMode.Create)
-            xd.Serialize(filest, Me)
-            filest.Dispose()
+            Using filest As New FileStream(fullSerializationPath, FileMode.Create)
+                xd.Serialize(filest, Me)
+            End Using
         End Sub
 
         ''' <summary>
@@ -196,11 +196,12 @@ Namespace BusinessObjectLayer.BusinessObjects
         ''' <returns>The new collection</returns>
         Public Shared Function DeserializeFromXml(ByVal fullDeserializationPath As String, ByVal targetType As Type) As BOMultiListBase(Of T)
             Dim xd As New XmlSerializer(targetType)
-            Dim filest As New FileStream(fullDeserializationPath, FileMode.Open)
-            ' targetType must be the concrete list type that was saved; the cast fails for any
-            ' type not derived from BOMultiListBase(Of T).
-            Dim newCol = DirectCast(xd.Deserialize(filest), BOMultiListBase(Of T))
-            filest.Dispose()
+            Dim newCol As BOMultiListBase(Of T)
+            Using filest As New FileStream(fullDeserializationPath, FileMode.Open)
+                ' targetType must be the concrete list type that was saved; the cast fails for any
+                ' type not derived from BOMultiListBase(Of T).
+                newCol = DirectCast(xd.Deserialize(filest), BOMultiListBase(Of T))
+            End Using
 
             ' Items created by the serializer never went through AddNewCore, so they have no
             ' handler yet. Each one is reset to Unchanged before its handler is attached, so any
@@ -531,9 +532,10 @@ Namespace BusinessObjectLayer.BusinessObjects
         ''' </summary>
         Private Sub FilterCore(ByVal criteriaString As String, ByVal criteriaValue As Object)
             ' An empty criteria string means turning the filter off. When no filter is active this
-            ' does nothing and raises no events.
+            ' does nothing and raises no events; a filter whose items were all removed is turned
+            ' off all the same.
             If String.IsNullOrEmpty(criteriaString) Then
-                If _IsFiltered AndAlso _OriginalList.Count > 0 Then
+                If _IsFiltered Then
                     Me.Items.Clear()
                     ' The restored order is the order from when filtering began, followed by items
                     ' added while filtered; a sort applied while filtered is not carried over.
