@@ -53,7 +53,7 @@ Namespace BusinessObjectLayer.BusinessObjects
 
         Event FilterTurnedOff(ByVal sender As ISearchAndFilterable) Implements ISearchAndFilterable.FilterTurnedOff
 
-        Private _SortsDescriptions As ListSortDescriptionCollection
+        Private _SortDescriptions As ListSortDescriptionCollection
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
@@ -233,17 +233,15 @@ Namespace BusinessObjectLayer.BusinessObjects
                 ' would bring it back. If no element matches, Nothing is passed to Remove, which
                 ' just returns False.
                 If _IsFiltered Then
-                    Dim searchString = _OriginalList.Where(Function(i) i.Equals(Me.Item(index)))
-                    _OriginalList.Remove(searchString.ElementAtOrDefault(0))
+                    Dim matchingItems = _OriginalList.Where(Function(i) i.Equals(bo))
+                    _OriginalList.Remove(matchingItems.ElementAtOrDefault(0))
                 End If
-                bo = Me.Items(index)
                 ' An item still in Added state never existed in storage, so it is simply dropped.
                 ' Any other item is marked Deleted and kept in DeleteList for later saving. This
                 ' must happen before MyBase.RemoveItem, while index still points at the item.
                 If Not bo.EntityState = EntityStateEnum.Added Then
-                    bo = Me.Items(index)
                     bo.EntityState = EntityStateEnum.Deleted
-                    _DeleteList.Add(Me.Item(index))
+                    _DeleteList.Add(bo)
                 End If
                 MyBase.RemoveItem(index)
                 ' Any entry left in DeleteList keeps the list Modified even if every remaining
@@ -419,12 +417,9 @@ Namespace BusinessObjectLayer.BusinessObjects
                 Return (-1)
             End If
 
-            Dim allItems = TryCast(Me.Items, List(Of T))
-
-            ' Convert.ToInt32(True) is 1, so this is True only when the property type is neither a
-            ' value type nor String.
-            Dim unsupportedFindFieldType As Boolean = Convert.ToInt32(prop.PropertyType.IsValueType _
-                OrElse (prop.PropertyType.Name = "String")) < 1
+            ' True only when the property type is neither a value type nor String.
+            Dim unsupportedFindFieldType As Boolean = Not (prop.PropertyType.IsValueType _
+                OrElse (prop.PropertyType.Name = "String"))
 
             If unsupportedFindFieldType Then
                 key = prop.ToString()
@@ -445,9 +440,9 @@ Namespace BusinessObjectLayer.BusinessObjects
             ' String properties match case-insensitively on any part of the text; all other types
             ' must be equal to the converted key.
             If (prop.PropertyType.Name = "String") Then
-                foundItems = allItems.Where(Function(Item) prop.GetValue(Item) IsNot Nothing AndAlso prop.GetValue(Item).ToString.ToUpper.Contains(key.ToString.ToUpper)).ToList
+                foundItems = Me.Items.Where(Function(Item) prop.GetValue(Item) IsNot Nothing AndAlso prop.GetValue(Item).ToString.ToUpper.Contains(key.ToString.ToUpper)).ToList
             Else
-                foundItems = allItems.Where(Function(Item) Object.Equals(prop.GetValue(Item), key)).ToList
+                foundItems = Me.Items.Where(Function(Item) Object.Equals(prop.GetValue(Item), key)).ToList
             End If
 
             If foundItems.Count = 0 Then
@@ -457,8 +452,8 @@ Namespace BusinessObjectLayer.BusinessObjects
 
             ' Stepping to the next match happens only when both the key and the property match the
             ' previous search; the first search compares against Nothing and starts at 0.
-            Dim bIsSameFindItems As Boolean = Convert.ToInt32(key.Equals(_LastSearch.LastSearchKey) _
-                AndAlso prop.Equals(_LastSearch.LastSearchProp)) > 0
+            Dim bIsSameFindItems As Boolean = key.Equals(_LastSearch.LastSearchKey) _
+                AndAlso prop.Equals(_LastSearch.LastSearchProp)
 
             If bIsSameFindItems Then
                 If foundItems.Count > (_LastSearch.LastFindIndex + 1) Then
@@ -522,8 +517,7 @@ Namespace BusinessObjectLayer.BusinessObjects
             ' FilterOff keeps them. Sorting and filtering rebuild Items directly and raise only
             ' Reset, so they never add duplicates here.
             If _IsFiltered AndAlso e.ListChangedType = ListChangedType.ItemAdded Then
-                Dim listItem As T = Me.Items(e.NewIndex)
-                _OriginalList.Add(listItem)
+                _OriginalList.Add(Me.Items(e.NewIndex))
             End If
         End Sub
 
@@ -734,7 +728,7 @@ Namespace BusinessObjectLayer.BusinessObjects
         Public ReadOnly Property SortDescriptions() As System.ComponentModel.ListSortDescriptionCollection _
                Implements System.ComponentModel.IBindingListView.SortDescriptions
             Get
-                Return _SortsDescriptions
+                Return _SortDescriptions
             End Get
         End Property
 
@@ -745,7 +739,7 @@ Namespace BusinessObjectLayer.BusinessObjects
         Public Sub ApplySort(ByVal sorts As System.ComponentModel.ListSortDescriptionCollection) _
                Implements System.ComponentModel.IBindingListView.ApplySort
             If Not Me.Items Is Nothing Then
-                _SortsDescriptions = sorts
+                _SortDescriptions = sorts
                 Dim myList As List(Of T) = Me.Items.ToList()
                 myList.Sort(New GenericMultiComparer(sorts))
                 Me.Items.Clear()
@@ -906,10 +900,10 @@ Namespace BusinessObjectLayer.BusinessObjects
             Private _DefaultValues As New Dictionary(Of String, Object)
             Private _ComparisonProperties As New Dictionary(Of String, PropertyDescriptor)
 
-            Public Sub New(ByVal _SortsDescriptions As ListSortDescriptionCollection)
+            Public Sub New(ByVal sortDescriptions As ListSortDescriptionCollection)
                 Dim propDesc As PropertyDescriptor
                 Dim minValueField As FieldInfo
-                For Each sortDescription As ListSortDescription In _SortsDescriptions
+                For Each sortDescription As ListSortDescription In sortDescriptions
                     propDesc = sortDescription.PropertyDescriptor
                     ' A property that appears more than once is registered only once, with its
                     ' first direction.
