@@ -1,5 +1,4 @@
 Imports Framework.Helper
-Imports Microsoft.VisualBasic.ErrorObject
 Imports System.Data.SqlClient
 Imports System.Configuration
 Imports System.Data.Common
@@ -240,7 +239,7 @@ Namespace DataPortal
             ' Parameters are collected on a throwaway command and then passed again as a list, so
             ' the main overload builds its own command. With SqlClient stored procedures this
             ' derives the parameter list a second time and matches values by bare name.
-            Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, CType(cmd.Parameters, IEnumerable).Cast(Of DbParameter).ToArray)
+            Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, cmd.Parameters.Cast(Of DbParameter).ToArray)
 
         End Function
 
@@ -265,7 +264,7 @@ Namespace DataPortal
                 con.Dispose()
             End Try
 
-            Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, CType(cmd.Parameters, IEnumerable).Cast(Of DbParameter).ToArray)
+            Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, cmd.Parameters.Cast(Of DbParameter).ToArray)
         End Function
 
         Public Function ExecuteQuery(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -288,7 +287,7 @@ Namespace DataPortal
             Finally
                 con.Dispose()
             End Try
-            Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, CType(cmd.Parameters, IEnumerable).Cast(Of DbParameter).ToArray)
+            Return ExecuteQuery(Of TResult)(cmd.CommandText, queryType, cmd.Parameters.Cast(Of DbParameter).ToArray)
         End Function
 
         Public Function ExecuteQuery(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -457,7 +456,7 @@ Namespace DataPortal
             Dim data As MarshalByValueComponent = Nothing
             ' Only the overload taking just a query passes the query text as state. The other
             ' overloads pass Nothing, so executedQuery is Nothing for them.
-            Dim queryType As String = CType(asyncResult.AsyncState, String)
+            Dim executedQuery As String = CType(asyncResult.AsyncState, String)
             Dim exError As Exception = Nothing
             Try
                 ' EndInvoke rethrows any exception from the query. Because the call goes through
@@ -469,7 +468,7 @@ Namespace DataPortal
             End Try
             ' The event is raised on the thread-pool thread that ran the query. Handlers that
             ' touch UI must marshal back. ExecutingAsyncQuery is still True while handlers run.
-            RaiseEvent ExecutedAsyncQuery(data, queryType, exError)
+            RaiseEvent ExecutedAsyncQuery(data, executedQuery, exError)
             Me._ExecutingAsyncQuery = False
         End Sub
 
@@ -482,7 +481,7 @@ Namespace DataPortal
             ' The query runs on a thread-pool thread and writes ExecutedQuery, ParamReturnValue
             ' and ParamOutputValues, so read them only after ExecutedAsyncQuery is raised.
             Me._ExecutingAsyncQuery = True
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, AddressOf OnExecutedAsyncQuery, query)
+            executeQueryDelegate.BeginInvoke(query, queryType, AddressOf OnExecutedAsyncQuery, query)
         End Sub
 
         Private Delegate Function AsyncQueryDelegateParameter(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -494,7 +493,7 @@ Namespace DataPortal
                                           ByVal ParamArray parameters() As DbParameter)
             Dim executeQueryDelegate As AsyncQueryDelegateParameter(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
             Me._ExecutingAsyncQuery = True
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, parameters, AddressOf OnExecutedAsyncQuery, Nothing)
+            executeQueryDelegate.BeginInvoke(query, queryType, parameters, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
         Private Delegate Function AsyncQueryDelegateDictionary(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -506,7 +505,7 @@ Namespace DataPortal
                                                       ByVal dictionary As Dictionary(Of String, Object))
             Dim executeQueryDelegate As AsyncQueryDelegateDictionary(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
             Me._ExecutingAsyncQuery = True
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, dictionary, AddressOf OnExecutedAsyncQuery, Nothing)
+            executeQueryDelegate.BeginInvoke(query, queryType, dictionary, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
 
@@ -519,7 +518,7 @@ Namespace DataPortal
                                                       ByVal row As DataRow)
             Dim executeQueryDelegate As AsyncQueryDelegateRow(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
             Me._ExecutingAsyncQuery = True
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, row, AddressOf OnExecutedAsyncQuery, Nothing)
+            executeQueryDelegate.BeginInvoke(query, queryType, row, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
         Private Delegate Function AsyncQueryDelegateBO(Of TResult As MarshalByValueComponent)(ByVal query As String, _
@@ -532,7 +531,7 @@ Namespace DataPortal
                               ByVal bo As Object)
             Dim executeQueryDelegate As AsyncQueryDelegateBO(Of TResult) = AddressOf Me.ExecuteQuery(Of TResult)
             Me._ExecutingAsyncQuery = True
-            Dim ar As IAsyncResult = executeQueryDelegate.BeginInvoke(query, queryType, bo, AddressOf OnExecutedAsyncQuery, Nothing)
+            executeQueryDelegate.BeginInvoke(query, queryType, bo, AddressOf OnExecutedAsyncQuery, Nothing)
         End Sub
 
 
@@ -749,16 +748,16 @@ Namespace DataPortal
                                     Case "EntityState"
                                         'Value is not in target-datatable (only entityvalue for this procedure), return a custom value
                                         If DataRowState.Added = (DataRowState.Added And row.RowState) Then
-                                            para.Value = 1
+                                            para.Value = CInt(BusinessObjectLayer.BusinessObjects.EntityStateEnum.Added)
                                         ElseIf DataRowState.Modified = (DataRowState.Modified And row.RowState) Then
-                                            para.Value = 2
+                                            para.Value = CInt(BusinessObjectLayer.BusinessObjects.EntityStateEnum.Modified)
                                         ElseIf DataRowState.Deleted = (DataRowState.Deleted And row.RowState) Then
-                                            para.Value = 3
+                                            para.Value = CInt(BusinessObjectLayer.BusinessObjects.EntityStateEnum.Deleted)
                                         End If
                                     Case Else
                                         Try
                                             'datarow contains version next to value 
-                                            para.Value = CType(paramCollection, DataRow).Item(para.ParameterName.Replace("@", ""), paraVersion)
+                                            para.Value = row.Item(para.ParameterName.Replace("@", ""), paraVersion)
                                         Catch ex As Exception
                                             If para.Direction = ParameterDirection.Input Then
                                                 Throw New Exception("Error in Object: " & Me.GetType().Name & "." & _
@@ -780,7 +779,7 @@ Namespace DataPortal
                                         ' First throws when no property has this name. The Catch
                                         ' reports that as a missing parameter for Input parameters
                                         ' only.
-                                        para.Value = CType(listOfProps.Where(Function(prop) prop.Name = paraName).First.GetValue(paramCollection, Nothing), Object)
+                                        para.Value = listOfProps.Where(Function(prop) prop.Name = paraName).First.GetValue(paramCollection, Nothing)
                                     Catch ex As Exception
                                         If para.Direction = ParameterDirection.Input Then
                                             Throw New Exception("Error in Object: " & Me.GetType().Name & "." & _
