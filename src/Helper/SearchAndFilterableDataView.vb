@@ -63,7 +63,7 @@ Public Class SearchAndFilterableDataView
 
     Public ReadOnly Property CriteriaValueSymbol() As String
         Get
-            Return "@" & "0"
+            Return "@0"
         End Get
     End Property
 
@@ -294,7 +294,7 @@ Public Class SearchAndFilterableDataView
             Case Framework.Interfaces.CompareOperation.LessThan
                 Return CriteriaPropertySymbol & " <  " & CriteriaValueSymbol
             Case Framework.Interfaces.CompareOperation.LessOrEqual
-                Return "@CriteriaName" & " <=  " & CriteriaValueSymbol
+                Return CriteriaPropertySymbol & " <=  " & CriteriaValueSymbol
             Case Else
                 Return String.Empty
         End Select
