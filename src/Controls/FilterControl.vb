@@ -41,17 +41,17 @@ Namespace Controls
                         Throw New Exception("Error in Object: " & Me.GetType.Name & "." & System.Reflection.MethodBase.GetCurrentMethod.Name & ControlChars.NewLine & ControlChars.NewLine & "DataSource may not be empty to enable check that ISearchAndFilterable is implemented.")
                     End If
 
-                    Dim tempType As Type
+                    Dim dataSourceType As Type
                     ' The designer stores a Type rather than an instance in DataSource, so the
                     ' interface check is made against that Type itself.
                     If TypeOf (value.DataSource) Is Type Then
-                        tempType = CType(value.DataSource, Type)
+                        dataSourceType = CType(value.DataSource, Type)
                     Else
-                        tempType = value.DataSource.GetType
+                        dataSourceType = value.DataSource.GetType
                     End If
                     ' The BindingSource is only stored once the check passes. When the check
                     ' fails, the exception leaves the previous BindingSource in place.
-                    If GetType(Interfaces.ISearchAndFilterable).IsAssignableFrom(tempType) Then
+                    If GetType(Interfaces.ISearchAndFilterable).IsAssignableFrom(dataSourceType) Then
                         Me._BindingSource = value
                         'The designer assignes a Type and not a instance object to the DataSource property. 
                         'In that case events can not be assined (designer crashes)

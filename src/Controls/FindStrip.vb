@@ -103,8 +103,7 @@ Namespace Controls
 
 			' Descending sort plus Insert(0) below leaves the list ascending, e.g. Name, Age
 			' sorted becomes Name, Age; inserting each at the top gives Age, Name.
-			Dim sortOrder As New SortOrder
-			propertyList.Sort(sortOrder)
+			propertyList.Sort(New DescendingNameComparer)
 
 			For Each property_ As PropertyDescriptor In propertyList
 				' Only value types and strings are offered, since the entry must be convertible
@@ -122,7 +121,7 @@ Namespace Controls
 			End If
 		End Sub
 
-		Private Class SortOrder
+		Private Class DescendingNameComparer
 			Implements IComparer(Of PropertyDescriptor)
 			Public Function Compare(ByVal x As System.ComponentModel.PropertyDescriptor, ByVal y As System.ComponentModel.PropertyDescriptor) As Integer Implements System.Collections.Generic.IComparer(Of System.ComponentModel.PropertyDescriptor).Compare
 				' Arguments are swapped, giving descending order by name.
@@ -190,8 +189,7 @@ Namespace Controls
 			_CriteriaValue = ToolStripTextBoxFindText.Text
 			_CriteriaProperty = ToolStripComboBoxFindIn.Text
 			If ConvertCriteriaValue() = True Then
-				Dim filterableSource As ISearchAndFilterable = DirectCast(BindingSource.DataSource, ISearchAndFilterable)
-				Dim index As Integer = filterableSource.Search(CriteriaProperty, CompareOperation.Equals, CriteriaValue)
+				Dim index As Integer = SearchAndFilterableDataSource.Search(CriteriaProperty, CompareOperation.Equals, CriteriaValue)
 				' A negative index from Search means no match.
 				If index >= 0 Then
 					OnItemFound(New ItemFoundEventArgs(index))

@@ -4,7 +4,6 @@ Imports Framework.Interfaces
 Namespace Controls
 
 	Public Class ItemFoundEventArgs
-		Inherits Object
 
 		''' <summary>
 		''' Index is the position returned by the data source's Search, never negative.
