@@ -48,7 +48,7 @@ Namespace BusinessObjectLayer.BusinessObjects
                     End If
 
                     'this is important else before applied the property, the row will be changed and thus in an edt state.
-                    Me.EntityState = EntityStateEnum.unchanged
+                    Me.EntityState = EntityStateEnum.Unchanged
                 End If
 
             Next
@@ -74,7 +74,7 @@ Namespace BusinessObjectLayer.BusinessObjects
             End Using
             ' Property setters run during deserialization, so the loaded record is marked
             ' unchanged afterwards.
-            bo.EntityState = EntityStateEnum.unchanged
+            bo.EntityState = EntityStateEnum.Unchanged
             Return bo
         End Function
 
