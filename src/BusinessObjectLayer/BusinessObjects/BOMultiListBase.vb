@@ -238,7 +238,7 @@ Namespace BusinessObjectLayer.BusinessObjects
                 End If
                 ' An item still in Added state never existed in storage, so it is simply dropped.
                 ' Any other item is marked Deleted and kept in DeleteList for later saving. This
-                ' must happen before MyBase.RemoveItem, while index still points at the item.
+                ' happens before MyBase.RemoveItem, while the item is still in the list.
                 If Not bo.EntityState = EntityStateEnum.Added Then
                     bo.EntityState = EntityStateEnum.Deleted
                     _DeleteList.Add(bo)
